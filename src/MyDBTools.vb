@@ -10,7 +10,7 @@ Namespace Global.MyDBTools
         ''' <summary>
         ''' 設定檔 connectionStrings 中的連線名稱
         ''' </summary>
-        Public Const ConnectionName As String = "AppCtrlCustom"
+        Private Const ConnectionName As String = "AppCtrlCustom"
 
         ''' <summary>
         ''' 命令參數集合
@@ -19,7 +19,7 @@ Namespace Global.MyDBTools
             Inherits List(Of SqlParameter)
         End Class
 
-        Public Shared Function GetConnectionString() As String
+        Protected Shared Function GetConnectionString() As String
             Return ConfigurationManager.ConnectionStrings(ConnectionName).ConnectionString
         End Function
 
@@ -73,17 +73,13 @@ Namespace Global.MyDBTools
         End Function
 
         ''' <summary>
-        ''' 執行命令並傳回資料表，用畢關閉命令的連線
+        ''' 執行命令並傳回資料表(連線由 Fill 開啟並關閉)
         ''' </summary>
         Public Shared Function GetDBTable(ByVal parSqlCm As SqlCommand) As DataTable
             Dim dt As New DataTable
-            Try
-                Using da As New SqlDataAdapter(parSqlCm)
-                    da.Fill(dt)
-                End Using
-            Finally
-                CloseCn(parSqlCm.Connection)
-            End Try
+            Using da As New SqlDataAdapter(parSqlCm)
+                da.Fill(dt)
+            End Using
             Return dt
         End Function
     End Class
