@@ -209,7 +209,7 @@ acmYear , acmNo , acmNo1
         parameter = New SqlParameter("@parAcpWho", SqlDbType.NVarChar)
         parameter.Value = IIf(parAcpWho <> Nothing, parAcpWho, DBNull.Value)
         paramCol.Add(parameter)
-        parameter = New SqlParameter("@parAcpFullTxt ", SqlDbType.NVarChar)
+        parameter = New SqlParameter("@parAcpFullTxt", SqlDbType.NVarChar)
         parameter.Value = IIf(parAcpFullTxt <> Nothing, parAcpFullTxt, DBNull.Value)
         paramCol.Add(parameter)
         ''檢查工作連線相關資訊(並取得 SqlCommand 資料) 
@@ -293,6 +293,8 @@ acmYear , acmNo , acmNo1
     ''' 取得搜尋Table資料內容
     ''' </summary>
     Public Shared Function GetSelectData(Optional ByVal parAcmYear As Integer = Nothing, Optional ByVal parAcmNo As Integer = Nothing, Optional ByVal parAcmNo1 As Integer = Nothing, Optional ByVal parAcpPayYear As Integer = Nothing, Optional ByVal parAcpPayNo As Integer = Nothing, Optional ByVal parAcpPayNo1 As Integer = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByRef parSqlCm As SqlCommand = Nothing, Optional ByRef parSqlCn As SqlConnection = Nothing, Optional ByRef parTrans As SqlTransaction = Nothing) As DataTable
+        Dim sqlCm As SqlCommand = parSqlCm
+        Dim blnHasConnection As Boolean = (parSqlCn Is Nothing)
         Try
             Dim paramCol As ParameterCollection
             Try
@@ -329,13 +331,19 @@ acmYear , acmNo , acmNo1
                     parameter.Value = parAcpPayNo1
                     paramCol.Add(parameter)
                 End If
-                ''其他搜尋條件
-                Return GetDBTable(CreateSqlCommand(GetSelectSql(parAcmYear, parAcmNo, parAcmNo1, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parSelectTxt, parWhereTxt, parOrderTxt), paramCol))
+                ''其他搜尋條件(沒有傳入連線時在新連線上查詢，有則沿用呼叫端的命令與交易)
+                If blnHasConnection Then
+                    sqlCm = CreateSqlCommand(GetSelectSql(parAcmYear, parAcmNo, parAcmNo1, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parSelectTxt, parWhereTxt, parOrderTxt), paramCol)
+                Else
+                    CheckConnection(sqlCm, parTrans, parSqlCn, paramCol, GetSelectSql(parAcmYear, parAcmNo, parAcmNo1, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parSelectTxt, parWhereTxt, parOrderTxt))
+                End If
+                Return GetDBTable(sqlCm)
             Catch ex As Exception
                 Throw ex
             End Try
         Finally
-            CloseCn(parSqlCn)
+            '只關閉自己開的連線，呼叫端的連線留給呼叫端
+            If blnHasConnection AndAlso sqlCm IsNot Nothing Then CloseCn(sqlCm.Connection)
         End Try
     End Function
 

@@ -50,6 +50,8 @@ Public Class ActPayAttPaidFromTests
         Assert.True(DBSQLTool.CheckConnection(cm, tr, cn))
         ActPayAttPaidFrom.DeleteData(Year, 3001, 1, Year, 1, 0, cm, cn, tr)
         ActPayAttPaidFrom.InsertData(Year, 3001, 1, Year, 1, 0, "2", "王小明", "付款給王小明", cm, cn, tr)
+        Dim inTransaction As DataTable = ActPayAttPaidFrom.GetSelectData(Year, 3001, parSqlCm:=cm, parSqlCn:=cn, parTrans:=tr)
+        Assert.Equal("王小明", inTransaction.Rows(0)("acpWho"))
         tr.Commit()
         cn.Close()
 
