@@ -85,15 +85,19 @@ Public Class ActPayAttPaidFromTests
     <Fact>
     Public Sub UpdateChangesTheRowAndMovesItToNewKeys()
         ActPayAttPaidFrom.InsertData(Year, 4001, 1, Year, 1, 1, "1", "甲廠商", "付款給甲廠商")
-        Assert.Equal("Y", ActPayAttPaidFrom.UpdateData(Year, 4001, 1, Year, 1, 1, "2", "王小明"))
+        Assert.Equal("Y", ActPayAttPaidFrom.UpdateData(Year, 4001, 1, Year, 1, 1, "2", "陳喆"))
         Dim changed As DataTable = Rows(4001, 1)
         Assert.Equal(2, CInt(changed.Rows(0)("acpOption")))
-        Assert.Equal("王小明", changed.Rows(0)("acpWho"))
+        Assert.Equal("陳喆", changed.Rows(0)("acpWho"))
 
         ActPayAttPaidFrom.UpdateData(Year, 4001, 1, Year, 7, 1, "3", "暫借零用金支付", Year, 4001, 1, Year, 1, 1)
         Assert.Equal(0, Rows(4001, 1).Rows.Count)
         Dim moved As DataTable = Rows(4001, 7)
         Assert.Equal(3, CInt(moved.Rows(0)("acpOption")))
         Assert.Equal("暫借零用金支付", moved.Rows(0)("acpWho"))
+
+        ActPayAttPaidFrom.InsertData(Year, 4002, 0, Year, 1, 0, "1", "甲廠商", "付款給甲廠商")
+        ActPayAttPaidFrom.UpdateData(Year, 4002, 0, Year, 1, 0, "2", "王小明")
+        Assert.Equal("王小明", Rows(4002).Rows(0)("acpWho"))
     End Sub
 End Class
