@@ -332,10 +332,11 @@ acmYear , acmNo , acmNo1
                     paramCol.Add(parameter)
                 End If
                 ''其他搜尋條件(沒有傳入連線時在新連線上查詢，有則沿用呼叫端的命令與交易)
+                Dim strSQL As String = GetSelectSql(parAcmYear, parAcmNo, parAcmNo1, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parSelectTxt, parWhereTxt, parOrderTxt)
                 If blnHasConnection Then
-                    sqlCm = CreateSqlCommand(GetSelectSql(parAcmYear, parAcmNo, parAcmNo1, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parSelectTxt, parWhereTxt, parOrderTxt), paramCol)
+                    sqlCm = CreateSqlCommand(strSQL, paramCol)
                 Else
-                    CheckConnection(sqlCm, parTrans, parSqlCn, paramCol, GetSelectSql(parAcmYear, parAcmNo, parAcmNo1, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parSelectTxt, parWhereTxt, parOrderTxt))
+                    CheckConnection(sqlCm, parTrans, parSqlCn, paramCol, strSQL)
                 End If
                 Return GetDBTable(sqlCm)
             Catch ex As Exception
