@@ -295,53 +295,50 @@ acmYear , acmNo , acmNo1
     Public Shared Function GetSelectData(Optional ByVal parAcmYear As Integer = Nothing, Optional ByVal parAcmNo As Integer = Nothing, Optional ByVal parAcmNo1 As Integer = Nothing, Optional ByVal parAcpPayYear As Integer = Nothing, Optional ByVal parAcpPayNo As Integer = Nothing, Optional ByVal parAcpPayNo1 As Integer = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByRef parSqlCm As SqlCommand = Nothing, Optional ByRef parSqlCn As SqlConnection = Nothing, Optional ByRef parTrans As SqlTransaction = Nothing) As DataTable
         Dim sqlCm As SqlCommand = parSqlCm
         Dim blnHasConnection As Boolean = (parSqlCn Is Nothing)
+        Dim paramCol As New ParameterCollection
+        Dim parameter As SqlParameter
         Try
-            Dim paramCol As ParameterCollection
-            Try
-                paramCol = New ParameterCollection
-                Dim parameter As SqlParameter
-                '主key
-                If parAcmYear > 0 Then
-                    parameter = New SqlParameter("@parAcmYear", SqlDbType.SmallInt)
-                    parameter.Value = parAcmYear
-                    paramCol.Add(parameter)
-                End If
-                If parAcmNo > 0 Then
-                    parameter = New SqlParameter("@parAcmNo", SqlDbType.Int)
-                    parameter.Value = parAcmNo
-                    paramCol.Add(parameter)
-                End If
-                If parAcmNo1 > 0 Then
-                    parameter = New SqlParameter("@parAcmNo1", SqlDbType.SmallInt)
-                    parameter.Value = parAcmNo1
-                    paramCol.Add(parameter)
-                End If
-                If parAcpPayYear > 0 Then
-                    parameter = New SqlParameter("@parAcpPayYear", SqlDbType.SmallInt)
-                    parameter.Value = parAcpPayYear
-                    paramCol.Add(parameter)
-                End If
-                If parAcpPayNo > 0 Then
-                    parameter = New SqlParameter("@parAcpPayNo", SqlDbType.SmallInt)
-                    parameter.Value = parAcpPayNo
-                    paramCol.Add(parameter)
-                End If
-                If parAcpPayNo1 > 0 Then
-                    parameter = New SqlParameter("@parAcpPayNo1", SqlDbType.SmallInt)
-                    parameter.Value = parAcpPayNo1
-                    paramCol.Add(parameter)
-                End If
-                ''其他搜尋條件(沒有傳入連線時在新連線上查詢，有則沿用呼叫端的命令與交易)
-                Dim strSQL As String = GetSelectSql(parAcmYear, parAcmNo, parAcmNo1, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parSelectTxt, parWhereTxt, parOrderTxt)
-                If blnHasConnection Then
-                    sqlCm = CreateSqlCommand(strSQL, paramCol)
-                Else
-                    CheckConnection(sqlCm, parTrans, parSqlCn, paramCol, strSQL)
-                End If
-                Return GetDBTable(sqlCm)
-            Catch ex As Exception
-                Throw ex
-            End Try
+            '主key
+            If parAcmYear > 0 Then
+                parameter = New SqlParameter("@parAcmYear", SqlDbType.SmallInt)
+                parameter.Value = parAcmYear
+                paramCol.Add(parameter)
+            End If
+            If parAcmNo > 0 Then
+                parameter = New SqlParameter("@parAcmNo", SqlDbType.Int)
+                parameter.Value = parAcmNo
+                paramCol.Add(parameter)
+            End If
+            If parAcmNo1 > 0 Then
+                parameter = New SqlParameter("@parAcmNo1", SqlDbType.SmallInt)
+                parameter.Value = parAcmNo1
+                paramCol.Add(parameter)
+            End If
+            If parAcpPayYear > 0 Then
+                parameter = New SqlParameter("@parAcpPayYear", SqlDbType.SmallInt)
+                parameter.Value = parAcpPayYear
+                paramCol.Add(parameter)
+            End If
+            If parAcpPayNo > 0 Then
+                parameter = New SqlParameter("@parAcpPayNo", SqlDbType.SmallInt)
+                parameter.Value = parAcpPayNo
+                paramCol.Add(parameter)
+            End If
+            If parAcpPayNo1 > 0 Then
+                parameter = New SqlParameter("@parAcpPayNo1", SqlDbType.SmallInt)
+                parameter.Value = parAcpPayNo1
+                paramCol.Add(parameter)
+            End If
+            ''其他搜尋條件(沒有傳入連線時在新連線上查詢，有則沿用呼叫端的命令與交易)
+            Dim strSQL As String = GetSelectSql(parAcmYear, parAcmNo, parAcmNo1, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parSelectTxt, parWhereTxt, parOrderTxt)
+            If blnHasConnection Then
+                sqlCm = CreateSqlCommand(strSQL, paramCol)
+            Else
+                CheckConnection(sqlCm, parTrans, parSqlCn, paramCol, strSQL)
+            End If
+            Return GetDBTable(sqlCm)
+        Catch ex As Exception
+            Throw ex
         Finally
             '只關閉自己開的連線，呼叫端的連線留給呼叫端
             If blnHasConnection AndAlso sqlCm IsNot Nothing Then CloseCn(sqlCm.Connection)
