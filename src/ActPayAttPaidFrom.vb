@@ -164,10 +164,8 @@ acmYear , acmNo , acmNo1
         Catch ex As Exception
             If blnHasConnection Then
                 parSqlTrans.Rollback()
-                Throw ex
-            Else
-                Throw ex
             End If
+            Throw ex
         Finally
             If blnHasConnection Then
                 parSqlCm.Dispose()
@@ -224,10 +222,8 @@ acmYear , acmNo , acmNo1
         Catch ex As Exception
             If blnHasConnection Then
                 parSqlTrans.Rollback()
-                Throw ex
-            Else
-                Throw ex
             End If
+            Throw ex
         Finally
             If blnHasConnection Then
                 parSqlCm.Dispose()
@@ -275,10 +271,8 @@ acmYear , acmNo , acmNo1
         Catch ex As Exception
             If blnHasConnection Then
                 parSqlTrans.Rollback()
-                Throw ex
-            Else
-                Throw ex
             End If
+            Throw ex
         Finally
             If blnHasConnection Then
                 parSqlCm.Dispose()
