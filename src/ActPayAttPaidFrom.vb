@@ -105,7 +105,7 @@ acmYear , acmNo , acmNo1
     ''' 修改資料
     ''' </summary>
     Public Shared Function UpdateData(ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcmNo1 As Integer, ByVal parAcpPayYear As Integer, ByVal parAcpPayNo As Integer, ByVal parAcpPayNo1 As Integer, Optional ByVal parAcpOption As String = Nothing, Optional ByVal parAcpWho As String = Nothing, Optional ByVal parOldAcmYear As Integer = Nothing, Optional ByVal parOldAcmNo As Integer = Nothing, Optional ByVal parOldAcmNo1 As Integer = Nothing, Optional ByVal parOldAcpPayYear As Integer = Nothing, Optional ByVal parOldAcpPayNo As Integer = Nothing, Optional ByVal parOldAcpPayNo1 As Integer = Nothing, Optional ByRef parSqlCm As SqlCommand = Nothing, Optional ByRef parSqlCn As SqlConnection = Nothing, Optional ByRef parSqlTrans As SqlTransaction = Nothing) As String
-        Dim blnHasConnection As Boolean
+        Dim blnNewConnection As Boolean
         Dim paramCol As New ParameterCollection
         Dim parameter As SqlParameter
         '條件
@@ -153,21 +153,21 @@ acmYear , acmNo , acmNo1
         parameter.Value = IIf(parAcpWho <> Nothing, parAcpWho, DBNull.Value)
         paramCol.Add(parameter)
         ''檢查工作連線相關資訊(並取得 SqlCommand 資料) 
-        blnHasConnection = CheckConnection(parSqlCm, parSqlTrans, parSqlCn, paramCol, GetEditSql()) '過程中會new一個connection
+        blnNewConnection = CheckConnection(parSqlCm, parSqlTrans, parSqlCn, paramCol, GetEditSql()) '過程中會new一個connection
         Try
             '執行
             GetDBVal(parSqlCm)
-            If blnHasConnection Then
+            If blnNewConnection Then
                 parSqlTrans.Commit()
             End If
             Return "Y"
         Catch ex As Exception
-            If blnHasConnection Then
+            If blnNewConnection Then
                 parSqlTrans.Rollback()
             End If
             Throw ex
         Finally
-            If blnHasConnection Then
+            If blnNewConnection Then
                 parSqlCm.Dispose()
                 parSqlCn.Close()
                 parSqlCn.Dispose()
@@ -179,7 +179,7 @@ acmYear , acmNo , acmNo1
     ''' 新增資料
     ''' </summary>
     Public Shared Function InsertData(ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcmNo1 As Integer, ByVal parAcpPayYear As Integer, ByVal parAcpPayNo As Integer, ByVal parAcpPayNo1 As Integer, Optional ByVal parAcpOption As String = Nothing, Optional ByVal parAcpWho As String = Nothing, Optional ByVal parAcpFullTxt As String = Nothing, Optional ByRef parSqlCm As SqlCommand = Nothing, Optional ByRef parSqlCn As SqlConnection = Nothing, Optional ByRef parSqlTrans As SqlTransaction = Nothing) As String
-        Dim blnHasConnection As Boolean
+        Dim blnNewConnection As Boolean
         Dim paramCol As New ParameterCollection
         Dim parameter As SqlParameter
         '新增資料
@@ -211,21 +211,21 @@ acmYear , acmNo , acmNo1
         parameter.Value = IIf(parAcpFullTxt <> Nothing, parAcpFullTxt, DBNull.Value)
         paramCol.Add(parameter)
         ''檢查工作連線相關資訊(並取得 SqlCommand 資料) 
-        blnHasConnection = CheckConnection(parSqlCm, parSqlTrans, parSqlCn, paramCol, GetInsertSql()) '過程中會new一個connection
+        blnNewConnection = CheckConnection(parSqlCm, parSqlTrans, parSqlCn, paramCol, GetInsertSql()) '過程中會new一個connection
         Try
             '執行
             GetDBVal(parSqlCm)
-            If blnHasConnection Then
+            If blnNewConnection Then
                 parSqlTrans.Commit()
             End If
             Return "Y"
         Catch ex As Exception
-            If blnHasConnection Then
+            If blnNewConnection Then
                 parSqlTrans.Rollback()
             End If
             Throw ex
         Finally
-            If blnHasConnection Then
+            If blnNewConnection Then
                 parSqlCm.Dispose()
                 parSqlCn.Close()
                 parSqlCn.Dispose()
@@ -237,7 +237,7 @@ acmYear , acmNo , acmNo1
     ''' 刪除資料
     ''' </summary>
     Public Shared Function DeleteData(ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcmNo1 As Integer, ByVal parAcpPayYear As Integer, ByVal parAcpPayNo As Integer, ByVal parAcpPayNo1 As Integer, Optional ByRef parSqlCm As SqlCommand = Nothing, Optional ByRef parSqlCn As SqlConnection = Nothing, Optional ByRef parSqlTrans As SqlTransaction = Nothing) As String
-        Dim blnHasConnection As Boolean
+        Dim blnNewConnection As Boolean
         Dim paramCol As New ParameterCollection
         Dim parameter As SqlParameter
 
@@ -260,21 +260,21 @@ acmYear , acmNo , acmNo1
         parameter.Value = parAcpPayNo1
         paramCol.Add(parameter)
         ''檢查工作連線相關資訊(並取得 SqlCommand 資料) 
-        blnHasConnection = CheckConnection(parSqlCm, parSqlTrans, parSqlCn, paramCol, GetDeleteSql()) '過程中會new一個connection
+        blnNewConnection = CheckConnection(parSqlCm, parSqlTrans, parSqlCn, paramCol, GetDeleteSql()) '過程中會new一個connection
         Try
             '執行
             GetDBVal(parSqlCm)
-            If blnHasConnection Then
+            If blnNewConnection Then
                 parSqlTrans.Commit()
             End If
             Return "Y"
         Catch ex As Exception
-            If blnHasConnection Then
+            If blnNewConnection Then
                 parSqlTrans.Rollback()
             End If
             Throw ex
         Finally
-            If blnHasConnection Then
+            If blnNewConnection Then
                 parSqlCm.Dispose()
                 parSqlCn.Close()
                 parSqlCn.Dispose()
@@ -288,7 +288,7 @@ acmYear , acmNo , acmNo1
     ''' </summary>
     Public Shared Function GetSelectData(Optional ByVal parAcmYear As Integer = Nothing, Optional ByVal parAcmNo As Integer = Nothing, Optional ByVal parAcmNo1 As Integer = Nothing, Optional ByVal parAcpPayYear As Integer = Nothing, Optional ByVal parAcpPayNo As Integer = Nothing, Optional ByVal parAcpPayNo1 As Integer = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByRef parSqlCm As SqlCommand = Nothing, Optional ByRef parSqlCn As SqlConnection = Nothing, Optional ByRef parTrans As SqlTransaction = Nothing) As DataTable
         Dim sqlCm As SqlCommand = parSqlCm
-        Dim blnHasConnection As Boolean = (parSqlCn Is Nothing)
+        Dim blnNewConnection As Boolean = (parSqlCn Is Nothing)
         Dim paramCol As New ParameterCollection
         Dim parameter As SqlParameter
         Try
@@ -325,7 +325,7 @@ acmYear , acmNo , acmNo1
             End If
             ''其他搜尋條件(沒有傳入連線時在新連線上查詢，有則沿用呼叫端的命令與交易)
             Dim strSQL As String = GetSelectSql(parAcmYear, parAcmNo, parAcmNo1, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parSelectTxt, parWhereTxt, parOrderTxt)
-            If blnHasConnection Then
+            If blnNewConnection Then
                 sqlCm = CreateSqlCommand(strSQL, paramCol)
             Else
                 CheckConnection(sqlCm, parTrans, parSqlCn, paramCol, strSQL)
@@ -335,7 +335,7 @@ acmYear , acmNo , acmNo1
             Throw ex
         Finally
             '只關閉自己開的連線，呼叫端的連線留給呼叫端
-            If blnHasConnection AndAlso sqlCm IsNot Nothing Then CloseCn(sqlCm.Connection)
+            If blnNewConnection AndAlso sqlCm IsNot Nothing Then CloseCn(sqlCm.Connection)
         End Try
     End Function
 
