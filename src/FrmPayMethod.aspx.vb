@@ -12,7 +12,7 @@ Public Class FrmPayMethod
 
     Dim intDefAcpPayYear As Integer = 0                  '傳票年 
     Dim intDefAcpPayNo As Integer = 0                    '傳票號碼
-    Dim intDefAcpPayNo1 As Integer = 0                    '傳票號碼
+    Dim intDefAcpPayNo1 As Integer = 0                   '傳票 起
     Dim strStage As String                               '資料階段
 
     ''' <summary>
@@ -79,8 +79,7 @@ Public Class FrmPayMethod
         Dim dt As DataTable
 
         dt = ActPayAttPaidFrom.GetSelectData(intDefYear, intDefAcmNo, intDefAcmNo1, _
-                                             intDefAcpPayYear, intDefAcpPayNo, intDefAcpPayNo1, _
-                                             Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                                             intDefAcpPayYear, intDefAcpPayNo, intDefAcpPayNo1)
 
         Call ShowData(dt)
     End Sub
@@ -150,9 +149,8 @@ Public Class FrmPayMethod
         Dim dbCmd As SqlClient.SqlCommand
         Dim dbConn As SqlClient.SqlConnection
         Dim dbTran As SqlClient.SqlTransaction
-        Dim blnExec As Boolean
 
-        blnExec = MyDBTools.DBSQLTool.CheckConnection(dbCmd, dbTran, dbConn)
+        MyDBTools.DBSQLTool.CheckConnection(dbCmd, dbTran, dbConn)
 
         ' Delete and insert share one transaction, so each voucher keeps at most one payee row. A
         ' failed insert also undoes the delete.
@@ -192,8 +190,7 @@ Public Class FrmPayMethod
         ' This delete passes no command, connection or transaction, so it is not part of the save
         ' transaction.
         ActPayAttPaidFrom.DeleteData(intDefYear, intDefAcmNo, intDefAcmNo1, _
-                                     intDefAcpPayYear, intDefAcpPayNo, intDefAcpPayNo1, _
-                                     Nothing, Nothing, Nothing)
+                                     intDefAcpPayYear, intDefAcpPayNo, intDefAcpPayNo1)
 
         ToolsFun.WebMsgFun.Show("資料刪除成功。")
     End Sub
