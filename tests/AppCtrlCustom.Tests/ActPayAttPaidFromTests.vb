@@ -4,7 +4,7 @@ Imports MyDBTools
 Imports Xunit
 
 ''' <summary>
-''' The data class's jobs, through MyDBTools and the SQL Server stand-in. Each test keeps to its own plan number.
+''' What the data class does, through MyDBTools and the SQL Server stand-in. Each test keeps to its own plan number.
 ''' </summary>
 Public Class ActPayAttPaidFromTests
     Const Year As Integer = 113

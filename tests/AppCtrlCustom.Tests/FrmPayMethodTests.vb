@@ -6,7 +6,7 @@ Imports AppCtrlCustom
 Imports Xunit
 
 ''' <summary>
-''' The page's jobs over HTTP, against the site that run.sh starts, posting back as a browser does.
+''' What the page does over HTTP, against the site that run.sh starts, posting back as a browser does.
 ''' </summary>
 Public Class FrmPayMethodTests
     Const Year As Integer = 113
